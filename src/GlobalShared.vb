@@ -103,24 +103,20 @@ EH:
           nickname = nicknames.Item(i)
           nicknameSMTPAddress = nickname.SMTPAddress
 
-          ' Determine if this nickname is in a different domain from the previous one
+          ' Every entry is checked, whether or not its domain is the previous entry's
           domainSeen = True
           If (prevDomain <> "") Then
             If (nicknameSMTPAddress <> "") Then
               ' The entry has an SMTPAddress - we can store the domain
               currentDomain = FetchDomain(nicknameSMTPAddress)
               currentDomain = currentDomain.ToLower
-              If (prevDomain = currentDomain) Then
-                domainSeen = False
-              End If
             End If
           Else
             currentDomain = FetchDomain(nicknameSMTPAddress)
           End If
 
           If domainSeen Then
-            ' This is a new domain - save any nickname in this domain that
-            ' matches one of our allowable domains.
+            ' Save the nickname if it matches one of our allowable domains.
             prevDomain = currentDomain
 
             nicknameIsAllowed = False
