@@ -117,7 +117,7 @@ Public Class GlobalSharedTests
     IO.File.WriteAllText(IO.Path.Combine(inbox, "1"), "From: MAILER-DAEMON@ours.com" & vbLf & "Message-Class: IPM.Note" & vbLf & vbLf & "Delivery to gone@ext.com failed.")
     IO.File.WriteAllText(IO.Path.Combine(inbox, "2"), "Message-Class: REPORT.IPM.Note.NDR" & vbLf & vbLf & "Undeliverable: lost@ext.com")
     IO.File.WriteAllText(IO.Path.Combine(inbox, "3"), "From: friend@ours.com" & vbLf & "Message-Class: IPM.Note" & vbLf & vbLf & "Write to kept@ext.com")
-    IO.File.WriteAllLines(_list, Entries("gone@ext.com", "lost@ext.com", "kept@ext.com", "friend@ours.com"))
+    IO.File.WriteAllLines(_list, Entries("gone@ext.com", "lost@ext.com", "kept@ext.com", "friend@ours.com").Append("lost@ext.com" & vbTab))
     FindOutBouncedEmails(New Outlook.Application(_profile))
     Assert.Equal(Entries("kept@ext.com", "friend@ours.com"), IO.File.ReadAllLines(_list))
   End Sub
