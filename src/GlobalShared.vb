@@ -22,8 +22,8 @@ Public Module GlobalShared
     gPath = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, m_prefFilePath, "")
 
     ' Entries from the file are added to the profile's own list, which is the one saved below.
-    masterNicknames = CType(myRDOSession, Redemption.IRDOSession).GetNicknames()
-    importedNicknames = CType(myRDOSession, Redemption.IRDOSession).GetNicknames(gPath)
+    masterNicknames = myRDOSession.GetNicknames()
+    importedNicknames = myRDOSession.GetNicknames(gPath)
     For i = 1 To importedNicknames.Count
       nickItem = importedNicknames.Item(i)
       addr = nickItem.GetAddressEntry()
@@ -75,7 +75,7 @@ EH:
     ' Nothing is cleaned unless the schedule setting is True; otherwise the sub only clears its
     ' references.
     If CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, m_prefScheduleWanted, "False")) Then
-      nicknames = CType(myRDOSession, Redemption.IRDOSession).GetNicknames()
+      nicknames = myRDOSession.GetNicknames()
       changeMade = False
       idx = nicknames.Count
       WriteToLog("CleanupNicknames", "Retrieved " & idx & " nicknames")
@@ -210,7 +210,7 @@ EH:
     On Error GoTo EH
 
     changeMade = False
-    nicknames = CType(myRDOSession, Redemption.IRDOSession).GetNicknames()
+    nicknames = myRDOSession.GetNicknames()
     i = nicknames.Count
     ' Walk backward so deleting an entry does not shift the entries still to be visited.
     For j = i To 1 Step -1

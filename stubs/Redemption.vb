@@ -4,19 +4,13 @@
 Imports System.Runtime.InteropServices
 
 Namespace Redemption
-  Public Interface IRDOSession
-    Function GetNicknames(Optional path As String = Nothing) As RDONicknames
-  End Interface
-
   <ProgId("SSOutlook.SSRDOSession")>
   Public Class RDOSession
-    Implements IRDOSession
-
     ' The profile folder.
     Public Property MAPIOBJECT As Object
 
     ' Without a path, the profile's autocomplete list; with one, the nickname file at that path.
-    Public Function GetNicknames(Optional path As String = Nothing) As RDONicknames Implements IRDOSession.GetNicknames
+    Public Function GetNicknames(Optional path As String = Nothing) As RDONicknames
       If path IsNot Nothing Then Return New RDONicknames(path, IO.File.ReadAllLines(path))
       path = IO.Path.Combine(CStr(MAPIOBJECT), "nicknames.txt")
       Return New RDONicknames(path, If(IO.File.Exists(path), IO.File.ReadAllLines(path), {}))
