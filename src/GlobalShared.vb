@@ -299,7 +299,7 @@ EH:
           End If
         End If
       Else
-        If (CInt(myItem.Class) = 46) Then
+        If (myItem.Class = Outlook.OlObjectClass.olReport) Then
           ' The Class says this is a Report object, which does not
           ' allow querying more on the type
           myBody = myItem.Body

@@ -5,6 +5,10 @@ Namespace Microsoft.Office.Interop.Outlook
     olFolderInbox = 6
   End Enum
 
+  Public Enum OlObjectClass
+    olReport = 46
+  End Enum
+
   Public Class Application
     Private ReadOnly _profile As String
 
@@ -60,7 +64,7 @@ Namespace Microsoft.Office.Interop.Outlook
   End Class
 
   Public Class ReportItem
-    Public ReadOnly Property [Class] As Integer = 46
+    Public ReadOnly Property [Class] As OlObjectClass = OlObjectClass.olReport
     Public Property Body As String
   End Class
 End Namespace
