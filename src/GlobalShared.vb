@@ -15,15 +15,15 @@ Public Module GlobalShared
 
   Public Sub ImportNkFile(myRDOSession As Redemption.RDOSession)
     On Error GoTo EH
-    Dim gPath As String, masterNicknames As Redemption.RDONicknames, importedNicknames As Redemption.RDONicknames
+    Dim filePath As String, masterNicknames As Redemption.RDONicknames, importedNicknames As Redemption.RDONicknames
     Dim nickItem As Redemption.RDONickName
     Dim addr As Redemption.RDOAddressEntry
     Dim i As Integer
-    gPath = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, m_prefFilePath, "")
+    filePath = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, m_prefFilePath, "")
 
     ' Entries from the file are added to the profile's own list, which is the one saved below.
     masterNicknames = myRDOSession.GetNicknames()
-    importedNicknames = myRDOSession.GetNicknames(gPath)
+    importedNicknames = myRDOSession.GetNicknames(filePath)
     For i = 1 To importedNicknames.Count
       nickItem = importedNicknames.Item(i)
       addr = nickItem.GetAddressEntry()
