@@ -272,7 +272,7 @@ EH:
     myNamespace = olApp.GetNamespace("MAPI")
     ' Sharing Outlook's MAPIOBJECT makes the Redemption session use the profile Outlook is already
     ' logged on to, without a second logon.
-    myRDOSession = CType(CreateObject("SSOutlook.SSRDOSession"), Redemption.RDOSession)
+    myRDOSession = CreateObject("SSOutlook.SSRDOSession")
     myRDOSession.MAPIOBJECT = myNamespace.MAPIOBJECT
 
     myInbox = myNamespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
@@ -287,7 +287,7 @@ EH:
 
       ' check if it is a mail item
       If TypeOf (myItem) Is Outlook.MailItem Then
-        myMailItem = TryCast(myItem, Outlook.MailItem)
+        myMailItem = myItem
         mySenderEmailAddress = myMailItem.SenderEmailAddress.ToLower()
         ' And if it is from what you're interested in, say mail delivery sub system
         If mySenderEmailAddress.Contains("mailer-daemon") Or (myMailItem.MessageClass = "REPORT.IPM.Note.NDR") Then
